@@ -1166,7 +1166,7 @@ ContinueLoop:
             For Each excludeFolder As String In Super.DatabaseConfiguration.ExcludeFolder.Split("|")
                 ' The compared path is "\" + real root name + path below the root. Entries must
                 ' use the same form, for example "\Documents\Temp".
-                If ("\" & fileInfo.fileRoot & fileInfo.filePath).StartsWith(excludeFolder & "\", StringComparison.CurrentCultureIgnoreCase) Then
+                If ("\" & fileInfo.fileRoot & fileInfo.filePath & "\").StartsWith(excludeFolder & "\", StringComparison.CurrentCultureIgnoreCase) Then
                     If Debug = True Then BackupProtocol.AddLog("""" & File.fileNamePath & """ wurde aufgrund dessen Speicherorts ignoriert.", EventLogEntryType.Information, 5)
                     Return True
                 End If

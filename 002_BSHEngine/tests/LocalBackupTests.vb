@@ -4,18 +4,151 @@ Imports System.IO
 ''' Backup to and restore from a local folder.
 ''' </summary>
 Public Class LocalBackupTests
+    Private Shared Function VersionFolder(work As String, version As VersionDetails) As String
+        Return work & "\backup\" & version.vDate.ToString("dd-MM-yyyy HH-mm-ss")
+    End Function
+
     <Fact>
-    Public Sub FirstBackupIsFullAndStoresTheFilesBelowTheVersionFolder()
+    Public Sub FullThenIncrementalThenDiscardedRun()
         Dim work As String = Nothing
         Dim engine As BackupEngine = NewEngine(work)
         Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
-
-        Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
-        Dim versionFolder As String = work & "\backup\" & version.vDate.ToString("dd-MM-yyyy HH-mm-ss")
-        Assert.Equal("alpha", File.ReadAllText(versionFolder & "\src\a.txt"))
-        Assert.Equal("bravo", File.ReadAllText(versionFolder & "\src\sub\b.txt"))
+        Dim full As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
+        Assert.Equal("alpha", File.ReadAllText(VersionFolder(work, full) & "\src\a.txt"))
+        Assert.Equal("bravo", File.ReadAllText(VersionFolder(work, full) & "\src\sub\b.txt"))
         Assert.True(File.Exists(work & "\backup\backup.bshdb"))
         Assert.Equal("1", File.ReadAllText(work & "\backup\backup.bshv"))
-        Assert.Equal(version.vId, engine.DatabaseSystem.GetLatestFullBackup().vId)
+        Assert.Equal(full.vId, engine.DatabaseSystem.GetLatestFullBackup().vId)
+
+        ' Only the changed file is stored; the unchanged one is linked.
+        File.WriteAllText(work & "\src\a.txt", "alpha 2")
+        Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
+        Dim incremental As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
+        Assert.NotEqual(full.vId, incremental.vId)
+        Assert.Equal(full.vId, engine.DatabaseSystem.GetLatestFullBackup().vId)
+        Assert.Equal({"a.txt"}, Directory.GetFiles(VersionFolder(work, incremental), "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName))
+        Restore(engine, incremental.vId, "\", work & "\restore")
+        Assert.Equal("alpha 2", File.ReadAllText(work & "\restore\a.txt"))
+        Assert.Equal("bravo", File.ReadAllText(work & "\restore\sub\b.txt"))
+
+        ' Nothing changed: the run is discarded and the latest version takes its date.
+        Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
+        Dim renamed As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
+        Assert.Equal(incremental.vId, renamed.vId)
+        Assert.True(renamed.vDate > incremental.vDate)
+        Assert.False(Directory.Exists(VersionFolder(work, incremental)))
+        Assert.Equal("alpha 2", File.ReadAllText(VersionFolder(work, renamed) & "\src\a.txt"))
+        Assert.Equal(2, engine.DatabaseSystem.GetVersionsCount())
+    End Sub
+
+    <Fact>
+    Public Sub ConfigurationIsKeptForTheNextEngineOnTheSameCatalogue()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        engine.DatabaseConfiguration.ExcludeFileTypes = "tmp"
+        Backup(engine)
+
+        Dim reopened As New BackupEngine(work & "\catalogue.db")
+        Assert.Equal(work & "\backup", reopened.DatabaseConfiguration.BackupFolder)
+        Assert.Equal("tmp", reopened.DatabaseConfiguration.ExcludeFileTypes)
+        Assert.Equal("1", reopened.DatabaseConfiguration.OldBackupPrevent)
+        File.WriteAllText(work & "\src\new.txt", "new")
+        Assert.Equal(ResultClass.Status.stopped, Backup(reopened)._status)
+        Assert.Equal("2", reopened.DatabaseConfiguration.OldBackupPrevent)
+        Assert.NotEqual(reopened.DatabaseSystem.GetLatestFullBackup().vId, reopened.DatabaseSystem.GetLatestBackup().vId)
+    End Sub
+
+    <Fact>
+    Public Sub ZippedAndEncryptedFilesComeBackWithTheirBytesAndDates()
+        Dim modified As New Date(2020, 5, 6, 7, 8, 9)
+        For Each mode As String In {"zip", "enc"}
+            Dim work As String = Nothing
+            Dim engine As BackupEngine = NewEngine(work)
+            File.SetLastWriteTime(work & "\src\a.txt", modified)
+            If mode = "zip" Then
+                engine.DatabaseConfiguration.Compression = 1
+            Else
+                engine.DatabaseConfiguration.Encrypt = 1
+                engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
+            End If
+            Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
+            Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
+            Assert.True(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt." & mode))
+            Assert.False(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt"))
+
+            Restore(engine, version.vId, "\", work & "\restore")
+            Assert.Equal("alpha", File.ReadAllText(work & "\restore\a.txt"))
+            Assert.Equal("bravo", File.ReadAllText(work & "\restore\sub\b.txt"))
+            Assert.Equal(modified, File.GetLastWriteTime(work & "\restore\a.txt"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EncryptionWithoutPasswordIsRefused()
+        Dim engine As BackupEngine = NewEngine()
+        engine.DatabaseConfiguration.Encrypt = 1
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() engine.DatabaseSystem.StartBackup("", "", New ResultClass, ResumeOnError:=True))
+        Assert.Equal("Passwort für Verschlüsselung muss angegeben werden.", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub SingleFileRestoreToTheSourceKeepsOrOverwritesAnExistingFile()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        Backup(engine)
+        Dim version As String = engine.DatabaseSystem.GetLatestBackup().vId
+        File.WriteAllText(work & "\src\sub\b.txt", "changed")
+
+        Restore(engine, version, "\src\sub\b.txt", "", BackupSystem.OverrideAction.dontcopy)
+        Assert.Equal("changed", File.ReadAllText(work & "\src\sub\b.txt"))
+        Restore(engine, version, "\src\sub\b.txt", "", BackupSystem.OverrideAction.override)
+        Assert.Equal("bravo", File.ReadAllText(work & "\src\sub\b.txt"))
+        Restore(engine, version, "\src\sub\b.txt", work & "\other")
+        Assert.Equal("bravo", File.ReadAllText(work & "\other\sub\b.txt"))
+        Assert.Single(Directory.GetFiles(work & "\other", "*", SearchOption.AllDirectories))
+    End Sub
+
+    <Fact>
+    Public Sub CheckMediumAndFailedRuns()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        Directory.CreateDirectory(work & "\backup")
+        Assert.True(engine.DatabaseSystem.CheckMedium())
+
+        ' A folder below a file can neither exist nor be created.
+        Dim missing As BackupEngine = NewEngine(work)
+        missing.DatabaseConfiguration.BackupFolder = work & "\src\a.txt\backup"
+        Assert.False(missing.DatabaseSystem.CheckMedium())
+        Dim result As ResultClass = Backup(missing)
+        Assert.Equal(ResultClass.Status.failed, result._status)
+        Assert.Equal(1, result._error)
+
+        Dim noSource As BackupEngine = NewEngine()
+        noSource.DatabaseConfiguration.SourceFolder = ""
+        Assert.Equal(ResultClass.Status.failed, Backup(noSource)._status)
+        Assert.Equal(0, noSource.DatabaseSystem.GetVersionsCount())
+    End Sub
+
+    <Fact>
+    Public Sub EachFilterKeepsItsFileOut()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        WriteFile(work & "\src\skipfolder\c.txt", "folder")
+        WriteFile(work & "\src\d.tmp", "type")
+        File.WriteAllBytes(work & "\src\big.bin", New Byte(2 * 1024 * 1024) {})
+        WriteFile(work & "\src\mask-e.txt", "mask")
+        WriteFile(work & "\src\secret.txt", "file")
+        With engine.DatabaseConfiguration
+            .ExcludeFolder = "\src\skipfolder"
+            .ExcludeFileTypes = "tmp"
+            .ExcludeFileBigger = "1"
+            .ExcludeMask = "mask-.\.txt$"
+            .ExcludeFile = "secret"
+        End With
+        Backup(engine)
+
+        Restore(engine, engine.DatabaseSystem.GetLatestBackup().vId, "\", work & "\restore")
+        Dim restored = Directory.GetFiles(work & "\restore", "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name)
+        Assert.Equal({"a.txt", "b.txt"}, restored)
     End Sub
 End Class

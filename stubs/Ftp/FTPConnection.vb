@@ -17,7 +17,7 @@ Namespace EnterpriseDT.Net.Ftp
         ''' <summary>When set, the session (commands and replies) is appended to this file.</summary>
         Public Shared Property LogFile As String
 
-        ''' <summary>0 writes only errors and warnings to LogFile, 1 and above also the commands and replies.</summary>
+        ''' <summary>0 logs the commands, replies and errors; 1 and above also FluentFTP's verbose status lines.</summary>
         Public Shared Property LogLevel As Integer
 
         Public Property ServerAddress As String
@@ -175,7 +175,7 @@ Namespace EnterpriseDT.Net.Ftp
         Private Shared Sub WriteLog(level As FtpTraceLevel, message As String)
             Dim file As String = LogFile
             If String.IsNullOrEmpty(file) Then Return
-            If LogLevel < 1 AndAlso (level = FtpTraceLevel.Verbose OrElse level = FtpTraceLevel.Info) Then Return
+            If LogLevel < 1 AndAlso level = FtpTraceLevel.Verbose Then Return
             file = file.Replace("\"c, Path.DirectorySeparatorChar)
             Try
                 SyncLock LogLock

@@ -339,7 +339,6 @@ Friend Module modOtherStuff
             Public Bottom As Integer
 
             Public Sub New(tLeft As Integer, tTop As Integer, tRight As Integer, tBottom As Integer)
-                Me = New RECT()
                 Left = tLeft
                 Top = tTop
                 Right = tRight
