@@ -3482,7 +3482,7 @@ cancel:
             _agfl_sPath = sPath
             _agfl_sVersion = sVersion
             AsyncThread.Start()
-            While AsyncThread.ThreadState = ThreadState.Running
+            While AsyncThread.IsAlive
                 Application.DoEvents()
             End While
 
