@@ -2860,6 +2860,7 @@ cont:
                 Exit Sub
             End If
         Catch ex1 As PreventOldBackupException
+            _eb_result._status = ResultClass.Status.failed
             _eb_result._error = 1
             BackupProtocol.AddLog("Editieren wurde abgebrochen, da Medium eine neuere Datensicherung enthält", EventLogEntryType.Error, 2)
             Exit Sub

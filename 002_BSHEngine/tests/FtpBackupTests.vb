@@ -107,6 +107,10 @@ Public Class FtpBackupTests
         Assert.Equal(ResultClass.Status.failed, result._status)
         Assert.Equal(1, result._error)
         Assert.Equal(0, engine.DatabaseSystem.GetVersionsCount())
+        Dim edit As New ResultClass
+        engine.DatabaseSystem.StartEdit(edit)
+        WaitFor(edit)
+        Assert.Equal(ResultClass.Status.failed, edit._status)
     End Sub
 
     <Fact>
