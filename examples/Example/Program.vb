@@ -2,13 +2,16 @@ Imports System.Threading
 Imports BSH.Engine
 
 ''' <summary>
-''' Runs one backup of a source folder into a backup folder and restores its latest version.
-''' Usage: Example.exe database source backup restore
+''' Runs one backup of a source folder into a backup folder and restores its latest version, or
+''' (watch) prints the drives that USBWatcher sees arrive and go until Enter is pressed.
+''' Usage: Example.exe database source backup restore | Example.exe watch
 ''' </summary>
 Module Program
     Function Main(args As String()) As Integer
+        If args.Length = 1 AndAlso args(0) = "watch" Then Return Watch()
         If args.Length <> 4 Then
             Console.WriteLine("Usage: Example.exe <database file> <source folder> <backup folder> <restore folder>")
+            Console.WriteLine("       Example.exe watch")
             Return 2
         End If
 
@@ -35,6 +38,17 @@ Module Program
         WaitFor(restore)
         Console.WriteLine("Restore of version " & latest.vId & ": " & restore._status.ToString & ", " & restore._pbTotal & " files restored to " & args(3))
         Return If(backup._status = ResultClass.Status.stopped AndAlso restore._status = ResultClass.Status.stopped, 0, 1)
+    End Function
+
+    Private Function Watch() As Integer
+        Dim watcher As New BSH.Main.USBWatcher
+        AddHandler watcher.DeviceAdded, Sub(sender, e) Console.WriteLine("Added " & e.DriveLetter & " (volume name " & e.VolumeName & ")")
+        AddHandler watcher.DeviceRemoved, Sub(sender, e) Console.WriteLine("Removed " & e.DriveLetter)
+        watcher.StartWatching()
+        Console.WriteLine("Watching drives; press Enter to stop.")
+        Console.ReadLine()
+        watcher.StopWatching()
+        Return 0
     End Function
 
     Private Sub WaitFor(result As ResultClass)
