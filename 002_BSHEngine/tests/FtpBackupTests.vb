@@ -147,12 +147,7 @@ Public Class FtpBackupTests
         For Each mode As String In {"zip", "enc"}
             Dim work As String = Nothing, remote As String = Nothing
             Dim engine As BackupEngine = FtpEngine(work, remote)
-            If mode = "zip" Then
-                engine.DatabaseConfiguration.Compression = 1
-            Else
-                engine.DatabaseConfiguration.Encrypt = 1
-                engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
-            End If
+            StoreAs(engine, mode)
             Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
             Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
             Dim stored As String = VersionFolder(remote, version) & "/src/sub/b.txt"

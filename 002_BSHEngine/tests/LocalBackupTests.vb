@@ -65,12 +65,7 @@ Public Class LocalBackupTests
             Dim work As String = Nothing
             Dim engine As BackupEngine = NewEngine(work)
             File.SetLastWriteTime(work & "\src\a.txt", modified)
-            If mode = "zip" Then
-                engine.DatabaseConfiguration.Compression = 1
-            Else
-                engine.DatabaseConfiguration.Encrypt = 1
-                engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
-            End If
+            StoreAs(engine, mode)
             Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
             Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
             Assert.True(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt." & mode))

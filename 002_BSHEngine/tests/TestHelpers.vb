@@ -68,6 +68,18 @@ Module TestHelpers
         Return result
     End Function
 
+    ''' <summary>
+    ''' "zip" zips every file, "enc" encrypts every file with the password "geheim".
+    ''' </summary>
+    Sub StoreAs(engine As BackupEngine, mode As String)
+        If mode = "zip" Then
+            engine.DatabaseConfiguration.Compression = 1
+        Else
+            engine.DatabaseConfiguration.Encrypt = 1
+            engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
+        End If
+    End Sub
+
     Function SecurePassword(text As String) As Security.SecureString
         Dim password As New Security.SecureString
         For Each c As Char In text
