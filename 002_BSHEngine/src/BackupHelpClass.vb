@@ -46,7 +46,8 @@ Public Class BackupHelpClass
 
     ''' <summary>
     ''' Every file below folder, each as folder &amp; "\" &amp; name, with "\" between the folders
-    ''' below it. Reparse points are not entered. Fills EmptyFolder on the way.
+    ''' below it. Reparse points are not entered. Fills EmptyFolder on the way. A folder that
+    ''' cannot be read is logged and left out.
     ''' </summary>
     Public Shared Function GetLocalFileList(folder As String, recursive As Boolean) As List(Of String)
         Dim files As New List(Of String)
@@ -57,8 +58,14 @@ Public Class BackupHelpClass
 
     Private Shared Sub AddLocalFiles(folder As String, recursive As Boolean, files As List(Of String))
         Dim info As New DirectoryInfo(folder)
-        Dim fileInfos As FileInfo() = info.GetFiles()
-        Dim folderInfos As DirectoryInfo() = info.GetDirectories()
+        Dim fileInfos As FileInfo(), folderInfos As DirectoryInfo()
+        Try
+            fileInfos = info.GetFiles()
+            folderInfos = info.GetDirectories()
+        Catch ex As UnauthorizedAccessException
+            BackupProtocol.AddLog("""" & folder & """ wurde nicht gesichert, da der Ordner nicht gelesen werden kann.", EventLogEntryType.Warning, 55)
+            Return
+        End Try
         If fileInfos.Length = 0 AndAlso folderInfos.Length = 0 Then EmptyFolder.Add(folder)
         For Each fileInfo As FileInfo In fileInfos
             files.Add(folder & "\" & fileInfo.Name)

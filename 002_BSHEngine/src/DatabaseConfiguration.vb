@@ -66,9 +66,12 @@ Public Class DatabaseConfiguration
         End Set
     End Property
 
+    ''' <summary>
+    ''' DotNetZip's level (0 stores); DotNetZip's default, 6, when not set.
+    ''' </summary>
     Public Property CompressionLevel As Integer
         Get
-            Return CInt(GetValue("0"))
+            Return CInt(GetValue("6"))
         End Get
         Set(value As Integer)
             SetValue(value.ToString)

@@ -65,11 +65,13 @@ Public Class LocalBackupTests
             Dim work As String = Nothing
             Dim engine As BackupEngine = NewEngine(work)
             File.SetLastWriteTime(work & "\src\a.txt", modified)
+            WriteFile(work & "\src\big.txt", New String("x"c, 100000))
             StoreAs(engine, mode)
             Assert.Equal(ResultClass.Status.stopped, Backup(engine)._status)
             Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
             Assert.True(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt." & mode))
             Assert.False(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt"))
+            If mode = "zip" Then Assert.True(New FileInfo(VersionFolder(work, version) & "\src\big.txt.zip").Length < 100000)
 
             Restore(engine, version.vId, "\", work & "\restore")
             Assert.Equal("alpha", File.ReadAllText(work & "\restore\a.txt"))
@@ -145,5 +147,34 @@ Public Class LocalBackupTests
         Restore(engine, engine.DatabaseSystem.GetLatestBackup().vId, "\", work & "\restore")
         Dim restored = Directory.GetFiles(work & "\restore", "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name)
         Assert.Equal({"a.txt", "b.txt"}, restored)
+    End Sub
+
+    ''' <summary>
+    ''' The example program, run as the user nobody (root reads any folder), backs up a source
+    ''' holding a folder that nobody may not read.
+    ''' </summary>
+    <Fact>
+    Public Sub AFolderTheUserCannotReadIsLeftOut()
+        Dim work As String = NewFolder().Replace("\", "/")
+        Directory.CreateDirectory(work & "/program")
+        For Each programFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            File.Copy(programFile, work & "/program/" & Path.GetFileName(programFile))
+        Next
+        WriteFile(work & "/src/ok/a.txt", "alpha")
+        WriteFile(work & "/src/locked/b.txt", "bravo")
+        Process.Start("chmod", "777 " & work).WaitForExit()
+        Process.Start("chmod", "000 " & work & "/src/locked").WaitForExit()
+
+        Dim start As New ProcessStartInfo("setpriv", "--reuid=65534 --regid=65534 --clear-groups mono " & work & "/program/Example.exe " & work & "/catalogue.db " & work & "/src " & work & "/backup " & work & "/restore") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("HOME") = work
+        Using example As Process = Process.Start(start)
+            Dim output As String = example.StandardOutput.ReadToEnd()
+            example.WaitForExit()
+            Assert.True(example.ExitCode = 0, output)
+            Assert.Contains("Backup: stopped", output)
+        End Using
+        Assert.Equal("alpha", File.ReadAllText(work & "/restore/ok/a.txt"))
+        Assert.DoesNotContain(Directory.GetFileSystemEntries(work & "/backup", "*", SearchOption.AllDirectories), Function(entry) entry.Contains("locked"))
     End Sub
 End Class
