@@ -7,12 +7,17 @@ Imports System.Threading
 ''' Drive arrival and removal through a loop-mounted ext4 image (needs root, e2fsprogs and mount).
 ''' </summary>
 Public Class USBWatcherTests
-    Private Shared Sub Run(command As String, arguments As String)
-        Using p As Process = Process.Start(New ProcessStartInfo(command, arguments) With {.UseShellExecute = False})
+    ''' <summary>
+    ''' Runs the command to its end and returns what it printed.
+    ''' </summary>
+    Private Shared Function Run(command As String, arguments As String) As String
+        Using p As Process = Process.Start(New ProcessStartInfo(command, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Dim output As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
             Assert.True(p.ExitCode = 0, command & " " & arguments & " failed")
+            Return output.Trim()
         End Using
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Waits at most 5 seconds (the watcher polls every 500 ms) for the list to hold the item.
@@ -35,13 +40,15 @@ Public Class USBWatcherTests
         Dim mountPoint As String = Path.Combine(work, "mnt")
         Directory.CreateDirectory(mountPoint)
         Run("truncate", "-s 8M " & image)
-        Run("mkfs.ext4", "-q -F " & image)
+        Run("mkfs.ext4", "-q -F -L BSHVOL " & image)
+        Dim uuid As String = Run("blkid", "-o value -s UUID " & image)
 
         Dim added As New List(Of String), removed As New List(Of String)
         Dim watcher As New USBWatcher
         AddHandler watcher.DeviceAdded, Sub(sender, e)
                                             SyncLock added
                                                 added.Add(e.DriveLetter)
+                                                added.Add(e.DriveLetter & " " & e.VolumeName & " " & e.VolumeSerial)
                                             End SyncLock
                                         End Sub
         AddHandler watcher.DeviceRemoved, Sub(sender, e)
@@ -55,6 +62,7 @@ Public Class USBWatcherTests
             Run("mount", "-o loop " & image & " " & mountPoint)
             mounted = True
             Assert.True(Arrives(added, mountPoint), "no DeviceAdded for " & mountPoint)
+            Assert.Contains(mountPoint & " BSHVOL " & uuid, added)
             Run("umount", mountPoint)
             mounted = False
             Assert.True(Arrives(removed, mountPoint), "no DeviceRemoved for " & mountPoint)

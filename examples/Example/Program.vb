@@ -42,7 +42,7 @@ Module Program
 
     Private Function Watch() As Integer
         Dim watcher As New BSH.Main.USBWatcher
-        AddHandler watcher.DeviceAdded, Sub(sender, e) Console.WriteLine("Added " & e.DriveLetter & " (volume name " & e.VolumeName & ")")
+        AddHandler watcher.DeviceAdded, Sub(sender, e) Console.WriteLine("Added " & e.DriveLetter & " (volume name " & e.VolumeName & ", serial " & e.VolumeSerial & ")")
         AddHandler watcher.DeviceRemoved, Sub(sender, e) Console.WriteLine("Removed " & e.DriveLetter)
         watcher.StartWatching()
         Console.WriteLine("Watching drives; press Enter to stop.")

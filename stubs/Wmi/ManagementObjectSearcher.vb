@@ -1,5 +1,7 @@
 ' Stand-in for WMI (System.Management), which Mono does not implement: answers
-' "Select * from Win32_LogicalDisk" with one ManagementObject per DriveInfo.GetDrives() entry.
+' "Select * from Win32_LogicalDisk" with one ManagementObject per DriveInfo.GetDrives() entry,
+' whose VolumeName and VolumeSerialNumber are the LABEL and UUID that blkid reads from the device
+' mounted there (per /proc/mounts).
 Imports System.IO
 
 Namespace System.Management
@@ -15,10 +17,11 @@ Namespace System.Management
         Public Function [Get]() As ManagementObjectCollection
             Dim rows As New List(Of ManagementObject)
             For Each drive As DriveInfo In DriveInfo.GetDrives()
+                Dim device As String = MountedDevice(DeviceId(drive.Name))
                 rows.Add(New ManagementObject(New List(Of PropertyData) From {
                     New PropertyData("DeviceID", DeviceId(drive.Name)),
-                    New PropertyData("VolumeName", VolumeLabel(drive)),
-                    New PropertyData("VolumeSerialNumber", Nothing)
+                    New PropertyData("VolumeName", BlockDeviceTag(device, "LABEL")),
+                    New PropertyData("VolumeSerialNumber", BlockDeviceTag(device, "UUID"))
                 }))
             Next
             Return New ManagementObjectCollection(rows)
@@ -35,12 +38,38 @@ Namespace System.Management
         End Function
 
         ''' <summary>
-        ''' Nothing where the drive's label cannot be read (a drive that is not ready, for one).
+        ''' The device that /proc/mounts gives for the mount point (the last mount there wins), or
+        ''' Nothing. The table writes a space in a path as \040.
         ''' </summary>
-        Private Shared Function VolumeLabel(drive As DriveInfo) As Object
+        Private Shared Function MountedDevice(mountPoint As String) As String
+            Dim device As String = Nothing
             Try
-                Return drive.VolumeLabel
-            Catch ex As Exception
+                For Each line As String In File.ReadAllLines("/proc/mounts")
+                    Dim fields As String() = line.Split(" "c)
+                    If fields.Length > 1 AndAlso fields(1).Replace("\040", " ") = mountPoint Then
+                        device = fields(0).Replace("\040", " ")
+                    End If
+                Next
+            Catch ex As IOException
+            End Try
+            Return device
+        End Function
+
+        ''' <summary>
+        ''' The tag ("LABEL", "UUID") that "blkid -o value -s tag device" prints, or Nothing where
+        ''' the drive has no block device (proc, sysfs, tmpfs) or the device has no such tag.
+        ''' </summary>
+        Private Shared Function BlockDeviceTag(device As String, tag As String) As Object
+            If device Is Nothing OrElse Not device.StartsWith("/dev/") Then Return Nothing
+            Try
+                Using blkid As Process = Process.Start(New ProcessStartInfo("blkid", "-o value -s " & tag & " """ & device & """") With {
+                    .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+                    Dim value As String = blkid.StandardOutput.ReadToEnd().Trim()
+                    blkid.WaitForExit()
+                    If value = "" Then Return Nothing
+                    Return value
+                End Using
+            Catch ex As ComponentModel.Win32Exception
                 Return Nothing
             End Try
         End Function
