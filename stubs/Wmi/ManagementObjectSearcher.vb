@@ -16,10 +16,13 @@ Namespace System.Management
 
         Public Function [Get]() As ManagementObjectCollection
             Dim rows As New List(Of ManagementObject)
+            Dim devices As Dictionary(Of String, String) = MountedDevices()
             For Each drive As DriveInfo In DriveInfo.GetDrives()
-                Dim device As String = MountedDevice(DeviceId(drive.Name))
+                Dim mountPoint As String = DeviceId(drive.Name)
+                Dim device As String = Nothing
+                devices.TryGetValue(mountPoint, device)
                 rows.Add(New ManagementObject(New List(Of PropertyData) From {
-                    New PropertyData("DeviceID", DeviceId(drive.Name)),
+                    New PropertyData("DeviceID", mountPoint),
                     New PropertyData("VolumeName", BlockDeviceTag(device, "LABEL")),
                     New PropertyData("VolumeSerialNumber", BlockDeviceTag(device, "UUID"))
                 }))
@@ -38,21 +41,19 @@ Namespace System.Management
         End Function
 
         ''' <summary>
-        ''' The device that /proc/mounts gives for the mount point (the last mount there wins), or
-        ''' Nothing. The table writes a space in a path as \040.
+        ''' The device that /proc/mounts gives for each mount point (the last mount there wins).
+        ''' The table writes a space in a path as \040.
         ''' </summary>
-        Private Shared Function MountedDevice(mountPoint As String) As String
-            Dim device As String = Nothing
+        Private Shared Function MountedDevices() As Dictionary(Of String, String)
+            Dim devices As New Dictionary(Of String, String)
             Try
                 For Each line As String In File.ReadAllLines("/proc/mounts")
                     Dim fields As String() = line.Split(" "c)
-                    If fields.Length > 1 AndAlso fields(1).Replace("\040", " ") = mountPoint Then
-                        device = fields(0).Replace("\040", " ")
-                    End If
+                    If fields.Length > 1 Then devices(fields(1).Replace("\040", " ")) = fields(0).Replace("\040", " ")
                 Next
             Catch ex As IOException
             End Try
-            Return device
+            Return devices
         End Function
 
         ''' <summary>
