@@ -413,8 +413,8 @@ Public Class BackupSystem
 
             Me._cb_result._action = ResultClass.Action.dobackup
             _cb_thread = New Thread(AddressOf AsyncCreateBackup)
-            _cb_thread.Start()
             _cb_running = True
+            _cb_thread.Start()
         End If
     End Sub
     ''' <summary>
@@ -444,6 +444,7 @@ Public Class BackupSystem
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
 
         ' siehe modError.vb
+        RemoveHandler System.AppDomain.CurrentDomain.UnhandledException, AddressOf errGlobalException
         AddHandler System.AppDomain.CurrentDomain.UnhandledException, AddressOf errGlobalException
 
         Me._cb_result._status = ResultClass.Status.running
@@ -1305,8 +1306,8 @@ ContinueLoop:
     ''' <summary>
     ''' Copies one file to the medium and writes its fileversiontable and filelink rows. fileType
     ''' values: 1 local plain, 2 local zip, 3 FTP plain, 4 FTP zip, 5 FTP encrypted, 6 local
-    ''' encrypted. Compression takes precedence over encryption, so a compressed file is not
-    ''' encrypted. An IOException or an FTP "Failed to open" error leads to one retry through a VSS
+    ''' encrypted. Encryption takes precedence over compression, so an encrypted file is not
+    ''' compressed. An IOException or an FTP "Failed to open" error leads to one retry through a VSS
     ''' snapshot. A closed connection reconnects and retries. A socket error ends the whole run.
     ''' </summary>
     Private Function CopyFileToDevice(fileOrigin As FileTableRow2, File As FileTableRow, newVersionID As Double, newVersionDate As String, dbConn As SQLiteConnection, dbtrans As SQLiteTransaction,
@@ -1395,7 +1396,7 @@ ContinueLoop:
         Try
             If Super.DatabaseConfiguration.MediumType = 3 Then
                 ' Remote layout: ftpFolder/version/root/relative path/file name.
-                If Super.DatabaseConfiguration.Compression = 1 And Not NormalCopy And Not bExclude Then
+                If Super.DatabaseConfiguration.Compression = 1 And Not NormalCopy And Not bExclude And Not Super.DatabaseConfiguration.Encrypt = 1 Then
                     'Zip
                     If globalFTP IsNot Nothing Then
                         If Not globalFTP.IsConnected Then
@@ -1557,7 +1558,7 @@ ContinueLoop:
 
                 ' The local target has ".zip" or ".enc" appended. Plain copies keep the exact
                 ' name.
-                If Super.DatabaseConfiguration.Compression = 1 And Not NormalCopy And Not bExclude Then
+                If Super.DatabaseConfiguration.Compression = 1 And Not NormalCopy And Not bExclude And Not Super.DatabaseConfiguration.Encrypt = 1 Then
                     'Komprimiert
                     Using zip As New ZipFile(destinationDirectory & ".zip")
                         zip.ParallelDeflateThreshold = -1 '-1 = disabled
@@ -2209,18 +2210,18 @@ ContinueLoop:
 
                     'Komprimiert
                     Dim SourceZip As String = SourceFile & ".zip"
-                    ' The archive holds a single entry at index 0. Extraction errors in this
-                    ' branch are swallowed and not reported.
+                    ' The archive holds a single entry at index 0. Extraction errors reach the
+                    ' outer catch, which lists the file as not restored.
                     Dim zip As ZipFile = ZipFile.Read(SourceZip)
                     Try
-                        Dim compressedfile As New FileStream(Destination & File("fileName").ToString, FileMode.Create, FileAccess.Write)
-                        zip(0).Extract(compressedfile)
-                        compressedfile.Flush()
-                        compressedfile.Close()
-                    Catch ex As Exception
-
+                        Using compressedfile As New FileStream(Destination & File("fileName").ToString, FileMode.Create, FileAccess.Write)
+                            zip(0).Extract(compressedfile)
+                            compressedfile.Flush()
+                            compressedfile.Close()
+                        End Using
+                    Finally
+                        zip.Dispose()
                     End Try
-                    zip.Dispose()
                     Try
                         IO.File.SetCreationTime(Destination & File("fileName").ToString, CDate(File("fileDateCreated").ToString))
                         IO.File.SetLastWriteTime(Destination & File("fileName").ToString, CDate(File("fileDateModified").ToString))
@@ -2273,11 +2274,15 @@ ContinueLoop:
 
                     globalFTP.DownloadFile(zippedfile, File("fileName").ToString & ".zip")
                     Dim zip As ZipFile = ZipFile.Read(zippedfile)
-                    Dim compressedfile As New FileStream(Destination & File("fileName").ToString, FileMode.Create, FileAccess.Write)
-                    zip(0).Extract(compressedfile)
-                    compressedfile.Flush()
-                    compressedfile.Close()
-                    zip.Dispose()
+                    Try
+                        Using compressedfile As New FileStream(Destination & File("fileName").ToString, FileMode.Create, FileAccess.Write)
+                            zip(0).Extract(compressedfile)
+                            compressedfile.Flush()
+                            compressedfile.Close()
+                        End Using
+                    Finally
+                        zip.Dispose()
+                    End Try
 
                     Try
                         File_IO.File.Delete(zippedfile)
@@ -2420,9 +2425,9 @@ ContinueLoop:
                 dbConn.Close()
             End Using
         Catch ex As Exception
-            ' When the query fails, no files are deleted, but the catalogue cleanup below still
-            ' runs.
-            GoTo cont
+            ' When the query fails, nothing is deleted and the run ends failed.
+            _db_result._status = ResultClass.Status.failed
+            Exit Sub
         End Try
 
         Me._db_result._pbMarqee = False
@@ -2464,8 +2469,8 @@ ContinueLoop:
 
 
 
-' Runs after the file deletion, or directly when the query failed. Links, orphaned filetable rows,
-' folder links and unused folders are removed, and the version is hidden through status 1.
+' Runs after the file deletion. Links, orphaned filetable rows, folder links and unused folders are
+' removed, and the version is hidden through status 1.
 cont:
         ' Aus der Datenbank löschen
         Super.ExecuteNonQuery("DELETE FROM filelink WHERE versionID = " & _db_version.ToString)
@@ -2883,7 +2888,8 @@ cont:
                     reader = New SQLiteCommand("SELECT * " & SQL, dbConn, dbtrans).ExecuteReader
                 Catch ex As Exception
                     ' When the reader cannot be created, the transaction is committed with no
-                    ' changes.
+                    ' changes and encryption stays on.
+                    Me._eb_result._endswitherrors = True
                     GoTo cancel
                 End Try
 
@@ -2892,7 +2898,9 @@ cont:
                     With reader
                         ' Path of the local stored copy without its ".enc" suffix.
                         Dim fullPath As String = Super.DatabaseConfiguration.BackupFolder & "\" & .Item("versionDate").ToString & .Item("filePath").ToString
-                        If fullPath.EndsWith("\") Then
+                        If .Item("longfilename").ToString <> "" Then
+                            fullPath = Super.DatabaseConfiguration.BackupFolder & "\" & .Item("versionDate").ToString & "\_LONGFILES_\" & .Item("longfilename").ToString
+                        ElseIf fullPath.EndsWith("\") Then
                             fullPath &= .Item("fileName").ToString
                         Else
                             fullPath = fullPath & "\" & .Item("fileName").ToString
@@ -2912,9 +2920,11 @@ cancel:
 
 
 
-        ' New backups are written unencrypted from now on.
-        Super.DatabaseConfiguration.Encrypt = 0
-        Super.DatabaseConfiguration.EncryptPassMD5 = ""
+        ' New backups are written unencrypted from now on, unless a file could not be decrypted.
+        If Not Me._eb_result._endswitherrors Then
+            Super.DatabaseConfiguration.Encrypt = 0
+            Super.DatabaseConfiguration.EncryptPassMD5 = ""
+        End If
 
         'Verbindungen beenden
         SQLiteConnection.ClearAllPools()
@@ -2937,7 +2947,7 @@ cancel:
 
                 sFTP.Connect()
                 sFTP.TransferType = FTPTransferType.BINARY
-                sFTP.ChangeWorkingDirectory(ConvertSlashesFTP(Super.DatabaseConfiguration.ftpFolder))
+                sFTP.ChangeWorkingDirectory(ConvertSlashesFTP(Super.DatabaseConfiguration.ftpFolder, sFTP.FileInfoParser.FileParser))
                 sFTP.UploadFile(Super.DatabaseFile, "backup.bshdb")
                 sFTP.Dispose()
             Else
@@ -2954,7 +2964,8 @@ cancel:
     End Sub
 
     ''' <summary>
-    ''' Only types 5 and 6 are changed. Errors are swallowed, so a file that fails keeps its type.
+    ''' Only types 5 and 6 are changed. A file that fails keeps its type; the error is logged and
+    ''' the run ends with errors.
     ''' </summary>
     Private Sub EditFileFromDevice(BackupFileName As String, DatabaseEntry As SQLiteDataReader, dbconn As SQLiteConnection, dbtrans As SQLiteTransaction)
         Try
@@ -2982,7 +2993,7 @@ cancel:
                     sFTP.TransferType = FTPTransferType.BINARY
                     Dim FTPFilePath As String = Super.DatabaseConfiguration.ftpFolder & "/" & DatabaseEntry.Item("versionDate").ToString & "/" & DatabaseEntry.Item("filePath").ToString
 
-                    FTPFilePath = ConvertSlashesFTP(FTPFilePath)
+                    FTPFilePath = ConvertSlashesFTP(FTPFilePath, sFTP.FileInfoParser.FileParser)
                     sFTP.ChangeWorkingDirectory(FTPFilePath)
 
 
@@ -2994,8 +3005,8 @@ cancel:
                     cryptoclass.Decode(sourceEncryptedFile, Path.GetTempPath() & "\" & DatabaseEntry.Item("fileName").ToString, GetPassword, clsCryptography.ALGO.RIJNDAEL, 4096)
                     File.Delete(sourceEncryptedFile)
 
-                    sFTP.DeleteFile(DatabaseEntry.Item("fileName").ToString & ".enc")
                     sFTP.UploadFile(Path.GetTempPath() & "\" & DatabaseEntry.Item("fileName").ToString, DatabaseEntry.Item("fileName").ToString)
+                    sFTP.DeleteFile(DatabaseEntry.Item("fileName").ToString & ".enc")
                     sFTP.Dispose()
                     File.Delete(Path.GetTempPath() & "\" & DatabaseEntry.Item("fileName").ToString)
                     ' The row changes to type 3 only after the plain file has been uploaded,
@@ -3018,6 +3029,8 @@ cancel:
                 End If
             End If
         Catch ex As Exception
+            BackupProtocol.AddLog("""" & BackupFileName & """ wurde nicht entschlüsselt: " & ex.Message.ToString, EventLogEntryType.Error, 7)
+            Me._eb_result._endswitherrors = True
         End Try
     End Sub
 

@@ -69,6 +69,9 @@ Public Class DeleteAndEditTests
     Public Sub EditDecryptsEveryEncryptedFileAndTurnsEncryptionOff()
         Dim work As String = Nothing
         Dim engine As BackupEngine = NewEngine(work)
+        ' Its target path is over 255 characters long, so it is stored in the _LONGFILES_ folder.
+        Dim longFolder As String = New String("l"c, 100) & "\" & New String("m"c, 100)
+        WriteFile(work & "\src\" & longFolder & "\c.txt", "charlie")
         engine.DatabaseConfiguration.Encrypt = 1
         engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
         Backup(engine)
@@ -91,6 +94,24 @@ Public Class DeleteAndEditTests
         Restore(engine, version.vId, "\src\", work & "\restore")
         Assert.Equal("alpha", File.ReadAllText(work & "\restore\a.txt"))
         Assert.Equal("bravo two", File.ReadAllText(work & "\restore\sub\b.txt"))
+        Assert.Equal("charlie", File.ReadAllText(work & "\restore\" & longFolder & "\c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EditWithAWrongPasswordLeavesTheBackupEncrypted()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        StoreAs(engine, "enc")
+        Backup(engine)
+
+        engine.DatabaseSystem.SetPassword(SecurePassword("falsch"))
+        Dim result As New ResultClass
+        engine.DatabaseSystem.StartEdit(result)
+        WaitFor(result)
+        Assert.True(result._endswitherrors)
+        Assert.Equal(1, engine.DatabaseConfiguration.Encrypt)
+        Assert.Equal(2, Directory.GetFiles(work & "\backup", "*.enc", SearchOption.AllDirectories).Length)
+        Assert.All(engine.DatabaseSystem.getVersionsByFile("%", "%"), Sub(row) Assert.Equal("6", row.fileType))
     End Sub
 
     <Fact>

@@ -158,15 +158,41 @@ Public Class FtpBackupTests
             AssertRestores(engine, version, work)
 
             If mode = "enc" Then
+                ' Decrypted by a new engine, as after a restart of the program.
+                Dim reopened As New BackupEngine(work & "\catalogue.db")
+                reopened.DatabaseSystem.SetPassword(SecurePassword("geheim"))
                 Dim edit As New ResultClass
-                engine.DatabaseSystem.StartEdit(edit)
+                reopened.DatabaseSystem.StartEdit(edit)
                 WaitFor(edit)
                 Assert.Equal("bravo", File.ReadAllText(stored))
                 Assert.False(File.Exists(stored & ".enc"))
-                Assert.Equal("3", FileType(engine, "b.txt", "\src\sub\"))
-                Assert.Equal(0, engine.DatabaseConfiguration.Encrypt)
+                Assert.Equal("3", FileType(reopened, "b.txt", "\src\sub\"))
+                Assert.Equal(0, reopened.DatabaseConfiguration.Encrypt)
             End If
         Next
+    End Sub
+
+    <Fact>
+    Public Sub CompressedAndEncryptedFilesStayEncryptedWhenTheirDecryptedUploadFails()
+        Dim work As String = Nothing, remote As String = Nothing
+        Dim engine As BackupEngine = FtpEngine(work, remote)
+        StoreAs(engine, "zip")
+        StoreAs(engine, "enc")
+        Backup(engine)
+        Dim folder As String = VersionFolder(remote, engine.DatabaseSystem.GetLatestBackup()) & "/src"
+        Assert.True(File.Exists(folder & "/a.txt.enc"))
+        Assert.True(File.Exists(folder & "/sub/b.txt.enc"))
+        ' A folder stands where the decrypted a.txt would be uploaded.
+        Directory.CreateDirectory(folder & "/a.txt")
+
+        Dim edit As New ResultClass
+        engine.DatabaseSystem.StartEdit(edit)
+        WaitFor(edit)
+        Assert.True(edit._endswitherrors)
+        Assert.True(File.Exists(folder & "/a.txt.enc"))
+        Assert.Equal("5", FileType(engine, "a.txt", "\src\"))
+        Assert.Equal("bravo", File.ReadAllText(folder & "/sub/b.txt"))
+        Assert.Equal(1, engine.DatabaseConfiguration.Encrypt)
     End Sub
 
     <Fact>

@@ -81,6 +81,36 @@ Public Class LocalBackupTests
     End Sub
 
     <Fact>
+    Public Sub CompressionTogetherWithEncryptionStoresEncryptedFiles()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        StoreAs(engine, "zip")
+        StoreAs(engine, "enc")
+        Backup(engine)
+        Dim version As VersionDetails = engine.DatabaseSystem.GetLatestBackup()
+        Assert.True(File.Exists(VersionFolder(work, version) & "\src\sub\b.txt.enc"))
+        Assert.Empty(Directory.GetFiles(work & "\backup", "*.zip", SearchOption.AllDirectories))
+        Restore(engine, version.vId, "\", work & "\restore")
+        Assert.Equal("bravo", File.ReadAllText(work & "\restore\sub\b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AZippedFileThatCannotBeWrittenIsListedAsNotRestored()
+        Dim work As String = Nothing
+        Dim engine As BackupEngine = NewEngine(work)
+        StoreAs(engine, "zip")
+        Backup(engine)
+        ' A folder stands where the restored file would go.
+        Directory.CreateDirectory(work & "\restore\sub\b.txt")
+
+        Dim result As New ResultClass
+        engine.DatabaseSystem.StartRestore(engine.DatabaseSystem.GetLatestBackup().vId, "\", work & "\restore", result, BackupSystem.OverrideAction.override)
+        Assert.EndsWith("\src\sub\b.txt", Assert.Single(CloseNotCopiedList()))
+        WaitFor(result)
+        Assert.Equal("alpha", File.ReadAllText(work & "\restore\a.txt"))
+    End Sub
+
+    <Fact>
     Public Sub EncryptionWithoutPasswordIsRefused()
         Dim engine As BackupEngine = NewEngine()
         engine.DatabaseConfiguration.Encrypt = 1

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Windows.Forms
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -79,6 +80,25 @@ Module TestHelpers
             engine.DatabaseSystem.SetPassword(SecurePassword("geheim"))
         End If
     End Sub
+
+    ''' <summary>
+    ''' Waits at most a minute for the list of files not copied that a run shows, closes it and returns
+    ''' the files it lists.
+    ''' </summary>
+    Function CloseNotCopiedList() As String()
+        Dim limit As Date = Now.AddMinutes(1)
+        While Now < limit
+            Dim list As frmFileNotCopied = Application.OpenForms.OfType(Of frmFileNotCopied)().FirstOrDefault()
+            If list IsNot Nothing AndAlso list.Visible Then
+                Return CType(list.Invoke(Function()
+                                             list.Close()
+                                             Return list.lvFiles.Items.Cast(Of ListViewItem)().Select(Function(item) item.Text).ToArray()
+                                         End Function), String())
+            End If
+            Thread.Sleep(50)
+        End While
+        Throw New TimeoutException("No list of files not copied was shown.")
+    End Function
 
     Function SecurePassword(text As String) As Security.SecureString
         Dim password As New Security.SecureString

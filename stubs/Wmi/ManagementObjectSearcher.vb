@@ -7,6 +7,7 @@ Imports System.IO
 Namespace System.Management
 
     Public Class ManagementObjectSearcher
+        Implements IDisposable
 
         Private ReadOnly queryString As String
 
@@ -29,6 +30,10 @@ Namespace System.Management
             Next
             Return New ManagementObjectCollection(rows)
         End Function
+
+        ''' <summary>Holds no WMI handle here, so there is nothing to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
 
         ''' <summary>
         ''' Drops one trailing separator: "C:\" gives "C:", "/mnt/x/" gives "/mnt/x"; "/" stays.
@@ -78,7 +83,7 @@ Namespace System.Management
     End Class
 
     Public Class ManagementObjectCollection
-        Implements IEnumerable
+        Implements IEnumerable, IDisposable
 
         Private ReadOnly rows As List(Of ManagementObject)
 
@@ -89,6 +94,10 @@ Namespace System.Management
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return rows.GetEnumerator()
         End Function
+
+        ''' <summary>Holds no WMI enumerator here, so there is nothing to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
 
     End Class
 

@@ -14,7 +14,7 @@ Namespace BSH.Main
         Public Event DeviceRemoved(sender As Object, e As USBWatcherEventArgs)
 
         Private pnpCol As Dictionary(Of String, ManagementObject)
-        Private inEvent As Boolean = False
+        Private inEvent As Integer = 0
 
         Public Sub StartWatching()
 
@@ -52,15 +52,17 @@ Namespace BSH.Main
 
             Dim returnCol As New Dictionary(Of String, ManagementObject)
 
-            Dim searcher As New ManagementObjectSearcher("Select * from Win32_LogicalDisk")
+            Using searcher As New ManagementObjectSearcher("Select * from Win32_LogicalDisk")
 
-            Dim USBDevices As ManagementObjectCollection = searcher.Get()
+                Using USBDevices As ManagementObjectCollection = searcher.Get()
 
-            For Each mo As ManagementObject In USBDevices
-                If Not returnCol.ContainsKey(mo.Item("DeviceID").ToString()) Then
-                    returnCol.Add(mo.Item("DeviceID").ToString(), mo)
-                End If
-            Next
+                    For Each mo As ManagementObject In USBDevices
+                        If Not returnCol.ContainsKey(mo.Item("DeviceID").ToString()) Then
+                            returnCol.Add(mo.Item("DeviceID").ToString(), mo)
+                        End If
+                    Next
+                End Using
+            End Using
 
             Return returnCol
         End Function
@@ -68,9 +70,9 @@ Namespace BSH.Main
         Private Sub arrive_EventArrived(ByVal sender As Object, ByVal e As EventArrivedEventArgs) _
            Handles Watcher.EventArrived
 
-            ' Events arriving while one is being handled are dropped, not queued.
-            If (Not inEvent) Then
-                inEvent = True
+            ' Events arriving while one is being handled are dropped, not queued. The check and
+            ' the set are one atomic step, so two handlers never run together.
+            If Threading.Interlocked.CompareExchange(inEvent, 1, 0) = 0 Then
 
                 Dim col As Dictionary(Of String, ManagementObject) = GetUSBDevices()
                 Dim newColCount As Integer = col.Count
@@ -85,7 +87,7 @@ Namespace BSH.Main
                     'Do nothing this is most likely the drive letter changing
                 End If
 
-                inEvent = False
+                Threading.Interlocked.Exchange(inEvent, 0)
             End If
         End Sub
 

@@ -47,11 +47,12 @@ Public Class myRenderer
     End Sub
 
     Private Sub DrawVistaMenuBorder(g As Graphics, r As Rectangle)
-        Dim p As New Pen(Color.DarkGray)
-        ' DrawRectangle covers width + 1 pixels, hence the -1. On a 100x20 strip the gray line
-        ' spans x 0..99 and the white one x 1..98.
-        g.DrawRectangle(p, _
-        New Rectangle(r.Left, r.Top, r.Width - 1, r.Height - 1))
+        Using p As New Pen(Color.DarkGray)
+            ' DrawRectangle covers width + 1 pixels, hence the -1. On a 100x20 strip the gray line
+            ' spans x 0..99 and the white one x 1..98.
+            g.DrawRectangle(p, _
+            New Rectangle(r.Left, r.Top, r.Width - 1, r.Height - 1))
+        End Using
         ' The white rectangle sits one pixel inside the gray one, so the edge reads as a two-tone
         ' line.
         g.DrawRectangle(Pens.White, _

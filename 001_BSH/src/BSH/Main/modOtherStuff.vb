@@ -20,6 +20,8 @@ Friend Module modOtherStuff
         lPathLen = MAX_PATH * 8
         sPath = New String(Chr(0), lPathLen)
         lRet = PathCreateFromUrlA(sURL, sPath, lPathLen, 0)
+        ' S_OK (0) only; on failure the buffer holds no path.
+        If lRet <> 0 Then Return ""
         URLToPath = Microsoft.VisualBasic.Left$(sPath, lPathLen)
 
     End Function
@@ -66,7 +68,7 @@ Friend Module modOtherStuff
                                 ' InStr gives a 1-based position, so any nonzero result counts as
                                 ' a match; the search ignores case.
                                 If InStr(Path, dr.Item("junction").ToString, CompareMethod.Text) Then
-                                    Return Path.Replace(dr.Item("junction").ToString, dr.Item("folder").ToString)
+                                    Return Replace(Path, dr.Item("junction").ToString, dr.Item("folder").ToString, 1, -1, CompareMethod.Text)
                                 End If
                             Next
                             Return Path
@@ -129,7 +131,7 @@ Friend Module modOtherStuff
                         Dim tas As Object = w
                         Dim tmpPath As String = tas.LocationURL
                         Dim tmpFlds2 As String = URLToPath(tmpPath)
-                        tas.LocationURL = tmpPath
+                        tmpPath = tas.LocationURL
                         Select Case tmpFlds2
                             Case ""
                             Case Else
