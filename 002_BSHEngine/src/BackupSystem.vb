@@ -2851,7 +2851,7 @@ cont:
 
     ''' <summary>
     ''' Types 5 and 6 are decrypted in place and become types 3 and 1. Afterwards Encrypt is 0 and
-    ''' the stored hash is cleared.
+    ''' the stored hash is cleared, unless a file failed (_endswitherrors).
     ''' </summary>
     Public Sub AsyncEditBackup()
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
