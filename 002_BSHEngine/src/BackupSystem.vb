@@ -2469,9 +2469,8 @@ ContinueLoop:
 
 
 
-' Runs after the file deletion. Links, orphaned filetable rows, folder links and unused folders are
-' removed, and the version is hidden through status 1.
-cont:
+        ' Links, orphaned filetable rows, folder links and unused folders are removed, and the
+        ' version is hidden through status 1.
         ' Aus der Datenbank löschen
         Super.ExecuteNonQuery("DELETE FROM filelink WHERE versionID = " & _db_version.ToString)
         Super.ExecuteNonQuery("DELETE FROM filetable WHERE fileid NOT IN (SELECT fileid FROM fileversiontable)")

@@ -55,7 +55,7 @@ Public Class DatabaseConfiguration
     End Property
 
     ''' <summary>
-    ''' 1 zips every file on its own.
+    ''' 1 zips every file on its own, unless Encrypt is 1.
     ''' </summary>
     Public Property Compression As Integer
         Get
@@ -79,7 +79,7 @@ Public Class DatabaseConfiguration
     End Property
 
     ''' <summary>
-    ''' 1 encrypts every file that is not zipped.
+    ''' 1 encrypts every file; an encrypted file is not zipped.
     ''' </summary>
     Public Property Encrypt As Integer
         Get
