@@ -1007,11 +1007,11 @@ ContinueLoop:
                     _cb_result._endswitherrors = True
                     If Not _cb_resumeonerror Then
                         Using frmShow As New frmFileNotCopied()
-                            For Each dupFile In _cb_notcopied
+                            For Each notCopiedFile In _cb_notcopied
                                 Dim Entry As New ListViewItem
-                                Entry.Text = dupFile._fileOrigin.fileNamePath
-                                Entry.SubItems.Add(dupFile._Exception.Message.ToString)
-                                Entry.Tag = dupFile
+                                Entry.Text = notCopiedFile._fileOrigin.fileNamePath
+                                Entry.SubItems.Add(notCopiedFile._Exception.Message.ToString)
+                                Entry.Tag = notCopiedFile
                                 frmShow.lvFiles.Items.Add(Entry)
                             Next
                             frmShow.ShowDialog()
@@ -1536,7 +1536,7 @@ ContinueLoop:
             Else
                 'Backup auf Festplatte
                 Dim strTargetFile As String = Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & File.fileRoot & Path.Combine(File.filePath, File.fileName)
-                Dim destinationDirectory As String = ""
+                Dim destinationFile As String = ""
                 Dim destinationLongPath As String = ""
 
                 ' Target paths longer than 255 characters are stored flat as
@@ -1548,11 +1548,11 @@ ContinueLoop:
                     Dim myGuid As Guid = Guid.NewGuid()
                     destinationLongPath = myGuid.ToString
                     destinationLongPath &= Path.GetExtension(strTargetFile)
-                    destinationDirectory = Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & "_LONGFILES_\" & destinationLongPath
+                    destinationFile = Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & "_LONGFILES_\" & destinationLongPath
                     IO.Directory.CreateDirectory(Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & "_LONGFILES_\")
                 Else
                     ' kurzer dateiname
-                    destinationDirectory = strTargetFile
+                    destinationFile = strTargetFile
                     IO.Directory.CreateDirectory(Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & File.fileRoot & File.filePath)
                 End If
 
@@ -1560,7 +1560,7 @@ ContinueLoop:
                 ' name.
                 If Super.DatabaseConfiguration.Compression = 1 And Not NormalCopy And Not bExclude And Not Super.DatabaseConfiguration.Encrypt = 1 Then
                     'Komprimiert
-                    Using zip As New ZipFile(destinationDirectory & ".zip")
+                    Using zip As New ZipFile(destinationFile & ".zip")
                         zip.ParallelDeflateThreshold = -1 '-1 = disabled
                         zip.CompressionLevel = CInt(Super.DatabaseConfiguration.CompressionLevel)
                         zip.UseZip64WhenSaving = Zip64Option.AsNecessary
@@ -1586,9 +1586,9 @@ ContinueLoop:
                     'Datei kopieren
                     Dim cryptoclass As New clsCryptography
                     cryptoclass.BitLen = 256
-                    cryptoclass.Encode(fw.fileNamePath, destinationDirectory & ".enc", GetPassword, clsCryptography.ALGO.RIJNDAEL, 4096)
+                    cryptoclass.Encode(fw.fileNamePath, destinationFile & ".enc", GetPassword, clsCryptography.ALGO.RIJNDAEL, 4096)
                     ' Ausnahme, datei wird ohne errorcode zu werfen nicht kopiert (lokc), außerdem sollen 0 bytes dateien weiter kopiert werden, da sie meistens ohne fehler wieder hergestellt werden können
-                    If FileLen(destinationDirectory & ".enc") > 0 Or File.fileSize = 0 Then
+                    If FileLen(destinationFile & ".enc") > 0 Or File.fileSize = 0 Then
                         If Not File.filePath.EndsWith("\") Then File.filePath &= "\"
                         dbCmdInsert.Parameters("fileID").Value = File.fileID
                         dbCmdInsert.Parameters("filePackage").Value = newVersionID
@@ -1608,7 +1608,7 @@ ContinueLoop:
 
                 Else
                     'Normales kopieren
-                    File_IO.File.Copy(fw.fileNamePath, destinationDirectory)
+                    File_IO.File.Copy(fw.fileNamePath, destinationFile)
                     If Not File.filePath.EndsWith("\") Then File.filePath &= "\"
                     dbCmdInsert.Parameters("fileID").Value = File.fileID
                     dbCmdInsert.Parameters("filePackage").Value = newVersionID
@@ -1653,18 +1653,18 @@ ContinueLoop:
             ' Socket errors end the whole backup through BackupCancelException, after the file has
             ' been recorded.
             Throw New BackupCancelException
-        Catch ex_saw As System.IO.IOException
+        Catch ex_io As System.IO.IOException
             ' Covers File.Copy failing because the target already exists, as well as locked files.
             ' The first attempt gets one retry through VSS. DirectoryNotFoundException, which is
             ' also an IOException, is recorded at once.
-            If NormalCopy Or UseVSS Or TypeOf ex_saw Is System.IO.DirectoryNotFoundException Then
+            If NormalCopy Or UseVSS Or TypeOf ex_io Is System.IO.DirectoryNotFoundException Then
                 ' bereits einmal normal kopiert oder mit VSS kopiert worden => fehlschlag!
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_saw.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
-                _cb_notcopied.Add(New filesnotcopied(ex_saw, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_io.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+                _cb_notcopied.Add(New filesnotcopied(ex_io, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
                 Return False
             Else
                 ' noch nicht kopiert, VSS ist möglicherweise sinnlos
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_saw.Message.ToString & ") nicht gesichert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_io.Message.ToString & ") nicht gesichert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
                 ' The retry passes NormalCopy and UseVSS as True, so a second failure is recorded
                 ' instead of retried again.
                 If CopyFileToDevice(fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert, dbCmdInsertFileLink, True, True) Then
@@ -1673,16 +1673,16 @@ ContinueLoop:
                 Return False
             End If
             ' FTP File cannot be created.
-        Catch ex_vs As EnterpriseDT.Net.Ftp.FTPException When TypeOf ex_vs Is EnterpriseDT.Net.Ftp.FileTransferException AndAlso ex_vs.Message.Contains("Failed to open")
+        Catch ex_ftp_open As EnterpriseDT.Net.Ftp.FTPException When TypeOf ex_ftp_open Is EnterpriseDT.Net.Ftp.FileTransferException AndAlso ex_ftp_open.Message.Contains("Failed to open")
             ' This is a special catcher for the FileTransferException in combination of the failed to open text.
             If NormalCopy Or UseVSS Then
                 ' bereits einmal normal kopiert oder mit VSS kopiert worden => fehlschlag!
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_vs.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
-                _cb_notcopied.Add(New filesnotcopied(ex_vs, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_ftp_open.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+                _cb_notcopied.Add(New filesnotcopied(ex_ftp_open, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
                 Return False
             Else
                 ' noch nicht kopiert, VSS ist möglicherweise sinnlos
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_vs.Message.ToString & ") nicht kopiert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_ftp_open.Message.ToString & ") nicht kopiert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
                 If CopyFileToDevice(fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert, dbCmdInsertFileLink, True, True) Then
                     Return True
                 End If
@@ -1743,9 +1743,9 @@ ContinueLoop:
 
 
             ' Records the base folder with a trailing separator.
-            Dim reszelektor As String = Super.DatabaseConfiguration.ftpFolder
-            If Not reszelektor.EndsWith("\") And Not reszelektor.EndsWith("/") Then reszelektor &= "\"
-            If Not createdDirectories.Contains(ConvertSlashesFTP(reszelektor)) Then createdDirectories.Add(ConvertSlashesFTP(reszelektor))
+            Dim ftpBaseFolder As String = Super.DatabaseConfiguration.ftpFolder
+            If Not ftpBaseFolder.EndsWith("\") And Not ftpBaseFolder.EndsWith("/") Then ftpBaseFolder &= "\"
+            If Not createdDirectories.Contains(ConvertSlashesFTP(ftpBaseFolder)) Then createdDirectories.Add(ConvertSlashesFTP(ftpBaseFolder))
 
         Catch ex As Exception
         End Try
@@ -2048,11 +2048,11 @@ ContinueLoop:
 
         If _rb_notcopied.Count > 0 Then
             Using ncFrm As New frmFileNotCopied()
-                For Each dupFile In _rb_notcopied
+                For Each notCopiedFile In _rb_notcopied
                     Dim Entry As New ListViewItem
-                    Entry.Text = dupFile._File
-                    Entry.SubItems.Add(dupFile._Exception.Message.ToString)
-                    Entry.Tag = dupFile
+                    Entry.Text = notCopiedFile._File
+                    Entry.SubItems.Add(notCopiedFile._Exception.Message.ToString)
+                    Entry.Tag = notCopiedFile
                     ncFrm.lvFiles.Items.Add(Entry)
                 Next
                 ' The list is cleared before the dialog. Each entry stays reachable through its
@@ -2683,13 +2683,13 @@ ContinueLoop:
     ''' Unlike a version delete, the catalogue changes here run without a transaction, one statement
     ''' at a time.
     ''' </summary>
-    Private Sub AsyncDeleteSingleFileFolderBackup(FileFilter As String, PathFiler As String)
+    Private Sub AsyncDeleteSingleFileFolderBackup(FileFilter As String, PathFilter As String)
         Thread.CurrentThread.CurrentCulture = CultureInfo.GetCultureInfo("de-DE")
         Me._dsb_result._status = ResultClass.Status.running
         Me._dsb_result._StatusText = "Einzelne Dateien aus Sicherung löschen..."
         Me._dsb_result._pbMarqee = True
 
-        BackupProtocol.AddLog("Löschen einer Datei/Ordner aus der Datensicherung wird gestartet" & vbCrLf & "Datei:" & FileFilter & "; Ordner:" & PathFiler, EventLogEntryType.Information, 20)
+        BackupProtocol.AddLog("Löschen einer Datei/Ordner aus der Datensicherung wird gestartet" & vbCrLf & "Datei:" & FileFilter & "; Ordner:" & PathFilter, EventLogEntryType.Information, 20)
 
         ' Pruefen, ob Backup Medium vorhanden
         Try
@@ -2711,13 +2711,13 @@ ContinueLoop:
             dbConn.Open()
 
             Using dbCmd As New SQLiteCommand(dbConn)
-                If Not String.IsNullOrEmpty(FileFilter) And Not String.IsNullOrEmpty(PathFiler) Then
+                If Not String.IsNullOrEmpty(FileFilter) And Not String.IsNullOrEmpty(PathFilter) Then
                     dbCmd.CommandText = "SELECT ft.fileID FROM fileTable AS ft WHERE fileName = @fileName AND filePath = @filePath"
                     dbCmd.Parameters.AddWithValue("fileName", FileFilter)
-                    dbCmd.Parameters.AddWithValue("filePath", PathFiler)
+                    dbCmd.Parameters.AddWithValue("filePath", PathFilter)
                 Else
                     dbCmd.CommandText = "SELECT ft.fileID FROM fileTable AS ft WHERE filePath LIKE @filePath"
-                    dbCmd.Parameters.AddWithValue("filePath", PathFiler)
+                    dbCmd.Parameters.AddWithValue("filePath", PathFilter)
                 End If
                 Using dbReader As SQLiteDataReader = dbCmd.ExecuteReader()
                     While dbReader.Read
@@ -3010,9 +3010,9 @@ cancel:
                     File.Delete(Path.GetTempPath() & "\" & DatabaseEntry.Item("fileName").ToString)
                     ' The row changes to type 3 only after the plain file has been uploaded,
                     ' inside the edit transaction.
-                    Dim tempCmdName As New SQLiteCommand("UPDATE fileversiontable SET fileType = 3 WHERE fileversionid = " & DatabaseEntry.Item("fileversionid").ToString, dbconn, dbtrans)
+                    Dim dbCmdUpdateFileType As New SQLiteCommand("UPDATE fileversiontable SET fileType = 3 WHERE fileversionid = " & DatabaseEntry.Item("fileversionid").ToString, dbconn, dbtrans)
 
-                    tempCmdName.ExecuteNonQuery()
+                    dbCmdUpdateFileType.ExecuteNonQuery()
 
                 ElseIf DatabaseDataType = "6" Then
                     'Verschlüsselt normal kopiert
@@ -3022,9 +3022,9 @@ cancel:
                     cryptoclass.Decode(BackupFileName & ".enc", BackupFileName, GetPassword, clsCryptography.ALGO.RIJNDAEL, 4096)
                     File.Delete(BackupFileName & ".enc")
 
-                    Dim tempCmdName As New SQLiteCommand("UPDATE fileversiontable SET fileType = 1 WHERE fileversionid = " & DatabaseEntry.Item("fileversionid").ToString, dbconn, dbtrans)
+                    Dim dbCmdUpdateFileType As New SQLiteCommand("UPDATE fileversiontable SET fileType = 1 WHERE fileversionid = " & DatabaseEntry.Item("fileversionid").ToString, dbconn, dbtrans)
 
-                    tempCmdName.ExecuteNonQuery()
+                    dbCmdUpdateFileType.ExecuteNonQuery()
                 End If
             End If
         Catch ex As Exception

@@ -128,15 +128,12 @@ Friend Module modOtherStuff
                     ' Shell windows also include browser windows; only those whose Document is a
                     ' shell folder view are kept.
                     If InStr(TypeName(w.Document), "IShellFolderViewDual") Then
-                        Dim tas As Object = w
-                        Dim tmpPath As String = tas.LocationURL
-                        Dim tmpFlds2 As String = URLToPath(tmpPath)
-                        tmpPath = tas.LocationURL
-                        Select Case tmpFlds2
+                        Dim tmpPath As String = w.LocationURL
+                        Dim folderPath As String = URLToPath(tmpPath)
+                        Select Case folderPath
                             Case ""
                             Case Else
-                                Dim fullPath As String = tmpFlds2
-                                returnList.Add(New ExplorerWindow(fullPath, w.document.folder.title))
+                                returnList.Add(New ExplorerWindow(folderPath, w.document.folder.title))
                         End Select
                     End If
                 End If
