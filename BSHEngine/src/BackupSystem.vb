@@ -11,7 +11,6 @@ Imports Ionic.Zip
 Imports Ionic.Zlib
 Imports System.Security
 Imports System.Security.Cryptography
-Imports File_IO = System.IO
 
 ''' <summary>
 ''' Runs backup, restore, version delete, single-file delete and decryption on worker threads. Each
@@ -173,11 +172,9 @@ Public Class BackupSystem
                         sFTP.Close()
                         sFTP.Dispose()
                     End If
-                    Dim Err = ex.Message
-
                     ' An edtFTPnet error containing "Unable to determine" is treated as an empty
                     ' directory and counts as success.
-                    If Err.Contains("Unable to determine") Then
+                    If ex.Message.Contains("Unable to determine") Then
                         'Keine Datenmenge vorhanden, d.h. leeres Verzeichnis -> in Ordnung
                         LastMediaCheck = Now
                         LastMediaCheckResult = True
@@ -596,11 +593,11 @@ Public Class BackupSystem
 
 
                 ' Einstellungen für Excludes vorbereiten
-                Dim FilterExcludeFolder As Boolean = IIf(Super.DatabaseConfiguration.ExcludeFolder <> "", True, False)
-                Dim FilterExcludeFileTypes As Boolean = IIf(Super.DatabaseConfiguration.ExcludeFileTypes <> "", True, False)
-                Dim FilterExcludeFileSize As Boolean = IIf(Super.DatabaseConfiguration.ExcludeFileBigger <> "", True, False)
-                Dim FilterExcludeMask As Boolean = IIf(Super.DatabaseConfiguration.ExcludeMask <> "", True, False)
-                Dim FilterExcludeFile As Boolean = IIf(Super.DatabaseConfiguration.ExcludeFile <> "", True, False)
+                Dim FilterExcludeFolder As Boolean = Super.DatabaseConfiguration.ExcludeFolder <> ""
+                Dim FilterExcludeFileTypes As Boolean = Super.DatabaseConfiguration.ExcludeFileTypes <> ""
+                Dim FilterExcludeFileSize As Boolean = Super.DatabaseConfiguration.ExcludeFileBigger <> ""
+                Dim FilterExcludeMask As Boolean = Super.DatabaseConfiguration.ExcludeMask <> ""
+                Dim FilterExcludeFile As Boolean = Super.DatabaseConfiguration.ExcludeFile <> ""
 
 
                 Dim FilesToCopy As New List(Of FileTableRow2)
@@ -645,7 +642,7 @@ Public Class BackupSystem
                                 ' A file is set aside only if it still exists and the filters
                                 ' would not exclude it anyway. Any error during this test falls
                                 ' through, and the file is queued normally.
-                                If File_IO.File.Exists(fb.fileNamePath) AndAlso Not Filter(New FileTableRow("", "", fb.fileName, fb.filePath, FileLen(fb.fileNamePath), Nothing, Nothing, "", "", "", "", "", "", ""), fb, FilterExcludeFolder, FilterExcludeFileTypes, FilterExcludeFileSize, FilterExcludeMask, FilterExcludeFile, Debug) Then
+                                If IO.File.Exists(fb.fileNamePath) AndAlso Not Filter(New FileTableRow("", "", fb.fileName, fb.filePath, FileLen(fb.fileNamePath), Nothing, Nothing, "", "", "", "", "", "", ""), fb, FilterExcludeFolder, FilterExcludeFileTypes, FilterExcludeFileSize, FilterExcludeMask, FilterExcludeFile, Debug) Then
                                     FilesHadToShorten.Add(fb)
                                     Continue For
                                 End If
@@ -1010,7 +1007,7 @@ ContinueLoop:
                             For Each notCopiedFile In _cb_notcopied
                                 Dim Entry As New ListViewItem
                                 Entry.Text = notCopiedFile._fileOrigin.fileNamePath
-                                Entry.SubItems.Add(notCopiedFile._Exception.Message.ToString)
+                                Entry.SubItems.Add(notCopiedFile._Exception.Message)
                                 Entry.Tag = notCopiedFile
                                 frmShow.lvFiles.Items.Add(Entry)
                             Next
@@ -1055,7 +1052,7 @@ ContinueLoop:
 
                         BackupProtocol.AddLog("Sicherung wurde aktualisiert.", EventLogEntryType.Information, 6)
                     Catch ex2 As Exception
-                        BackupProtocol.AddLog("Sicherung konnte nicht erneuert werden. " & ex2.Message.ToString, EventLogEntryType.Error, 6000)
+                        BackupProtocol.AddLog("Sicherung konnte nicht erneuert werden. " & ex2.Message, EventLogEntryType.Error, 6000)
                     End Try
                 End If
 
@@ -1106,7 +1103,7 @@ ContinueLoop:
                 File.Copy(Super.DatabaseFile, Super.DatabaseConfiguration.BackupFolder & "\backup.bshdb", True)
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message.ToString, EventLogEntryType.Error, 6000)
+            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message, EventLogEntryType.Error, 6000)
             _cb_result._status = ResultClass.Status.failed
             _cb_result._error = 2
         End Try
@@ -1237,7 +1234,6 @@ ContinueLoop:
             ' destination real root + "\L".
             If ReparsePoint.ToLower = Path.rootPath.ToLower Then
                 'Reparse Point ist der Root-Ordner der Sicherung
-                ReparseDestination = ReparseDestination
                 ReparsePoint = BackupHelpClass.getRealDirectoryName(Path.rootPath) & ReparsePoint.Replace(Path.rootPath, "")
             Else
                 'Reparse Point ist anderweitig
@@ -1328,7 +1324,7 @@ ContinueLoop:
                 Dim VSSException As Exception = Nothing
                 If VSS.PerformVSSCopy(fileOrigin.fileNamePath, TempFile, VSSException) = True Then
                     ' funktioniert
-                    If Not File_IO.File.Exists(TempFile) Then
+                    If Not IO.File.Exists(TempFile) Then
                         BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ aufgrund unbekanntem Problem ignoriert", EventLogEntryType.Error, 7)
                         _cb_notcopied.Add(New filesnotcopied(New Exception("VSS-Dienst konnte die Datei nicht kopieren"), fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
                         Return False
@@ -1341,9 +1337,9 @@ ContinueLoop:
                     NormalCopy = False
                 Else
                     ' Fehlgeschlagen
-                    If File_IO.File.Exists(TempFile) Then
+                    If IO.File.Exists(TempFile) Then
                         Try
-                            File_IO.File.Delete(TempFile)
+                            IO.File.Delete(TempFile)
                         Catch
                         End Try
                     End If
@@ -1411,9 +1407,9 @@ ContinueLoop:
                     ' A stale temp zip that cannot be deleted fails only this file.
                     Dim zippedfile As String = Path.Combine(Path.GetTempPath(), File.fileName & ".zip")
 
-                    If File_IO.File.Exists(zippedfile) Then
+                    If IO.File.Exists(zippedfile) Then
                         Try
-                            File_IO.File.Delete(zippedfile)
+                            IO.File.Delete(zippedfile)
                         Catch ex As Exception
                             Throw New Exception("Datei konnte nicht kopiert werden, da im temporären Verzeichnis die Datei """ & zippedfile & """ nicht gelöscht werden konnte.")
                         End Try
@@ -1437,7 +1433,7 @@ ContinueLoop:
                         globalFTP.UploadFile(zippedfile, File.fileName & ".zip")
                     Finally
                         Try
-                            File_IO.File.Delete(zippedfile)
+                            IO.File.Delete(zippedfile)
                         Catch ex As Exception
                         End Try
                     End Try
@@ -1470,9 +1466,9 @@ ContinueLoop:
                     ChangeWorkingDirectory(ConvertSlashesFTP(Super.DatabaseConfiguration.ftpFolder & "/" & newVersionDate & "/" & File.fileRoot & File.filePath))
                     Dim encryptedFile As String = Path.Combine(Path.GetTempPath(), File.fileName & ".enc")
 
-                    If File_IO.File.Exists(encryptedFile) Then
+                    If IO.File.Exists(encryptedFile) Then
                         Try
-                            File_IO.File.Delete(encryptedFile)
+                            IO.File.Delete(encryptedFile)
                         Catch ex As Exception
                             Throw New Exception("Datei konnte nicht kopiert werden, da im temporären Verzeichnis die Datei """ & encryptedFile & """ nicht gelöscht werden konnte.")
                         End Try
@@ -1489,7 +1485,7 @@ ContinueLoop:
                             globalFTP.UploadFile(encryptedFile, File.fileName & ".enc")
                         Finally
                             Try
-                                File_IO.File.Delete(encryptedFile)
+                                IO.File.Delete(encryptedFile)
                             Catch ex As Exception
                             End Try
                         End Try
@@ -1545,8 +1541,7 @@ ContinueLoop:
                 ' length is measured before the ".zip" or ".enc" suffix is appended below.
                 If strTargetFile.Length > 255 Then
                     ' dateiname lang
-                    Dim myGuid As Guid = Guid.NewGuid()
-                    destinationLongPath = myGuid.ToString
+                    destinationLongPath = Guid.NewGuid().ToString
                     destinationLongPath &= Path.GetExtension(strTargetFile)
                     destinationFile = Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & "_LONGFILES_\" & destinationLongPath
                     IO.Directory.CreateDirectory(Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & "_LONGFILES_\")
@@ -1608,7 +1603,7 @@ ContinueLoop:
 
                 Else
                     'Normales kopieren
-                    File_IO.File.Copy(fw.fileNamePath, destinationFile)
+                    IO.File.Copy(fw.fileNamePath, destinationFile)
                     If Not File.filePath.EndsWith("\") Then File.filePath &= "\"
                     dbCmdInsert.Parameters("fileID").Value = File.fileID
                     dbCmdInsert.Parameters("filePackage").Value = newVersionID
@@ -1631,7 +1626,7 @@ ContinueLoop:
             ' The temp snapshot is removed after a successful copy.
             If UseVSS = True Then
                 Try
-                    If File_IO.File.Exists(TempFile) Then File_IO.File.Delete(TempFile)
+                    If IO.File.Exists(TempFile) Then IO.File.Delete(TempFile)
                 Catch ex As Exception
 
                 End Try
@@ -1643,13 +1638,13 @@ ContinueLoop:
 
         Catch ex1 As PathTooLongException
             ' Too-long paths are recorded without a retry.
-            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex1.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex1.Message & ") nicht gesichert.", EventLogEntryType.Error, 7)
             _cb_notcopied.Add(New filesnotcopied(ex1, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
             Return False
         Catch ex4 As System.Net.Sockets.SocketException
-            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex4.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex4.Message & ") nicht gesichert.", EventLogEntryType.Error, 7)
             _cb_notcopied.Add(New filesnotcopied(ex4, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
-            BackupProtocol.AddLog("Sicherung wurde unerwartet abgebrochen. " & ex4.Message.ToString, EventLogEntryType.Error, 100)
+            BackupProtocol.AddLog("Sicherung wurde unerwartet abgebrochen. " & ex4.Message, EventLogEntryType.Error, 100)
             ' Socket errors end the whole backup through BackupCancelException, after the file has
             ' been recorded.
             Throw New BackupCancelException
@@ -1659,12 +1654,12 @@ ContinueLoop:
             ' also an IOException, is recorded at once.
             If NormalCopy Or UseVSS Or TypeOf ex_io Is System.IO.DirectoryNotFoundException Then
                 ' bereits einmal normal kopiert oder mit VSS kopiert worden => fehlschlag!
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_io.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_io.Message & ") nicht gesichert.", EventLogEntryType.Error, 7)
                 _cb_notcopied.Add(New filesnotcopied(ex_io, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
                 Return False
             Else
                 ' noch nicht kopiert, VSS ist möglicherweise sinnlos
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_io.Message.ToString & ") nicht gesichert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_io.Message & ") nicht gesichert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
                 ' The retry passes NormalCopy and UseVSS as True, so a second failure is recorded
                 ' instead of retried again.
                 If CopyFileToDevice(fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert, dbCmdInsertFileLink, True, True) Then
@@ -1677,12 +1672,12 @@ ContinueLoop:
             ' This is a special catcher for the FileTransferException in combination of the failed to open text.
             If NormalCopy Or UseVSS Then
                 ' bereits einmal normal kopiert oder mit VSS kopiert worden => fehlschlag!
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_ftp_open.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex_ftp_open.Message & ") nicht gesichert.", EventLogEntryType.Error, 7)
                 _cb_notcopied.Add(New filesnotcopied(ex_ftp_open, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
                 Return False
             Else
                 ' noch nicht kopiert, VSS ist möglicherweise sinnlos
-                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_ftp_open.Message.ToString & ") nicht kopiert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
+                BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ konnte aufgrund Problem (" & ex_ftp_open.Message & ") nicht kopiert werden. Zweiter Versuch mit Volume Shadow Copy Service.", EventLogEntryType.Information, 7)
                 If CopyFileToDevice(fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert, dbCmdInsertFileLink, True, True) Then
                     Return True
                 End If
@@ -1700,7 +1695,7 @@ ContinueLoop:
                 Return False
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex.Message.ToString & ") nicht gesichert.", EventLogEntryType.Error, 7)
+            BackupProtocol.AddLog("""" & fileOrigin.fileNamePath & """ wurde aufgrund Problem (" & ex.Message & ") nicht gesichert.", EventLogEntryType.Error, 7)
             _cb_notcopied.Add(New filesnotcopied(ex, fileOrigin, File, newVersionID, newVersionDate, dbConn, dbtrans, dbCmdInsert))
             Return False
         End Try
@@ -2051,7 +2046,7 @@ ContinueLoop:
                 For Each notCopiedFile In _rb_notcopied
                     Dim Entry As New ListViewItem
                     Entry.Text = notCopiedFile._File
-                    Entry.SubItems.Add(notCopiedFile._Exception.Message.ToString)
+                    Entry.SubItems.Add(notCopiedFile._Exception.Message)
                     Entry.Tag = notCopiedFile
                     ncFrm.lvFiles.Items.Add(Entry)
                 Next
@@ -2285,7 +2280,7 @@ ContinueLoop:
                     End Try
 
                     Try
-                        File_IO.File.Delete(zippedfile)
+                        IO.File.Delete(zippedfile)
                     Catch ex As Exception
                     End Try
                     Try
@@ -2318,7 +2313,7 @@ ContinueLoop:
                     cryptoclass.Decode(encryptedfile, Destination & "\" & File("fileName").ToString, GetPassword, clsCryptography.ALGO.RIJNDAEL, 4096)
 
                     Try
-                        File_IO.File.Delete(encryptedfile)
+                        IO.File.Delete(encryptedfile)
                     Catch ex As Exception
                     End Try
                     Try
@@ -2345,7 +2340,7 @@ ContinueLoop:
 
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("""" & Super.DatabaseConfiguration.BackupFolder & "\" & File("versionDate").ToString & File("filePath").ToString & File("fileName").ToString & """ wurde nicht wiederhergestellt: " & ex.Message.ToString, EventLogEntryType.Error, 11)
+            BackupProtocol.AddLog("""" & Super.DatabaseConfiguration.BackupFolder & "\" & File("versionDate").ToString & File("filePath").ToString & File("fileName").ToString & """ wurde nicht wiederhergestellt: " & ex.Message, EventLogEntryType.Error, 11)
             ' The list is Nothing when no restore has been started on this instance, for example
             ' during a preview.
             If _rb_notcopied IsNot Nothing Then _rb_notcopied.Add(New FilesNotCopied2(ex, Super.DatabaseConfiguration.BackupFolder & "\" & File("versionDate").ToString & File("filePath").ToString & File("fileName").ToString, Destination))
@@ -2472,12 +2467,12 @@ ContinueLoop:
         ' Links, orphaned filetable rows, folder links and unused folders are removed, and the
         ' version is hidden through status 1.
         ' Aus der Datenbank löschen
-        Super.ExecuteNonQuery("DELETE FROM filelink WHERE versionID = " & _db_version.ToString)
+        Super.ExecuteNonQuery("DELETE FROM filelink WHERE versionID = " & _db_version)
         Super.ExecuteNonQuery("DELETE FROM filetable WHERE fileid NOT IN (SELECT fileid FROM fileversiontable)")
         ' Version queries filter on status 0, so the version disappears from lists while its row
         ' remains.
-        Super.ExecuteNonQuery("UPDATE versiontable SET versionStatus = 1 WHERE versionID = " & _db_version.ToString)
-        Super.ExecuteNonQuery("DELETE FROM folderlink WHERE versionID = " & _db_version.ToString)
+        Super.ExecuteNonQuery("UPDATE versiontable SET versionStatus = 1 WHERE versionID = " & _db_version)
+        Super.ExecuteNonQuery("DELETE FROM folderlink WHERE versionID = " & _db_version)
         Super.ExecuteNonQuery("DELETE FROM foldertable WHERE id NOT IN (SELECT folderid FROM folderlink)")
 
         'Freier Speicherplatz einlesen
@@ -2543,7 +2538,7 @@ ContinueLoop:
                 File.Copy(Super.DatabaseFile, Super.DatabaseConfiguration.BackupFolder & "\backup.bshdb", True)
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message.ToString, EventLogEntryType.Error, 6000)
+            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message, EventLogEntryType.Error, 6000)
         End Try
 
         If globalFTP IsNot Nothing Then
@@ -2808,7 +2803,7 @@ ContinueLoop:
                 File.Copy(Super.DatabaseFile, Super.DatabaseConfiguration.BackupFolder & "\backup.bshdb", True)
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message.ToString, EventLogEntryType.Error, 6000)
+            BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " & ex.Message, EventLogEntryType.Error, 6000)
         End Try
 
         If globalFTP IsNot Nothing Then
@@ -2892,7 +2887,6 @@ ContinueLoop:
                     GoTo cancel
                 End Try
 
-                Dim files As New List(Of String)
                 While reader.Read
                     With reader
                         ' Path of the local stored copy without its ".enc" suffix.
@@ -2907,7 +2901,6 @@ ContinueLoop:
 
                         Me._eb_result._SourceFile = fullPath
                         EditFileFromDevice(fullPath, reader, dbConn, dbtrans)
-                        files.Add(.Item("fileversionid").ToString)
                         Me._eb_result._pbTotal += 1
                     End With
                 End While
@@ -2955,7 +2948,7 @@ cancel:
             End If
         Catch ex As Exception
             BackupProtocol.AddLog("Die Datenbankdatei konnte nicht kopiert werden. " &
-                                  ex.Message.ToString, EventLogEntryType.Error, 6000)
+                                  ex.Message, EventLogEntryType.Error, 6000)
         End Try
 
 
@@ -3028,7 +3021,7 @@ cancel:
                 End If
             End If
         Catch ex As Exception
-            BackupProtocol.AddLog("""" & BackupFileName & """ wurde nicht entschlüsselt: " & ex.Message.ToString, EventLogEntryType.Error, 7)
+            BackupProtocol.AddLog("""" & BackupFileName & """ wurde nicht entschlüsselt: " & ex.Message, EventLogEntryType.Error, 7)
             Me._eb_result._endswitherrors = True
         End Try
     End Sub
@@ -3057,8 +3050,7 @@ cancel:
                 Using dbRdr As SQLiteDataReader = dbCmdName.ExecuteReader
                     If dbRdr.Read Then
                         result.vId = dbRdr("versionID").ToString
-                        Dim custom As String = dbRdr("versionDate").ToString
-                        result.vDate = ReformatVersionDate(custom)
+                        result.vDate = ReformatVersionDate(dbRdr("versionDate").ToString)
                         result.vTitle = dbRdr("versionTitle").ToString
                         result.vDescription = dbRdr("versionDescription").ToString
                         result.vStable = CBool(dbRdr("versionStable"))
@@ -3083,8 +3075,7 @@ cancel:
                 Using dbRdr As SQLiteDataReader = dbCmdName.ExecuteReader
                     If dbRdr.Read Then
                         result.vId = dbRdr("versionID").ToString
-                        Dim custom As String = dbRdr("versionDate").ToString
-                        result.vDate = ReformatVersionDate(custom)
+                        result.vDate = ReformatVersionDate(dbRdr("versionDate").ToString)
                         result.vTitle = dbRdr("versionTitle").ToString
                         result.vDescription = dbRdr("versionDescription").ToString
                         result.vStable = CBool(dbRdr("versionStable"))
@@ -3126,8 +3117,7 @@ cancel:
                 Using dbRdr As SQLiteDataReader = dbCmdName.ExecuteReader
                     If dbRdr.Read Then
                         result.vId = dbRdr("versionID").ToString
-                        Dim custom As String = dbRdr("versionDate").ToString
-                        result.vDate = ReformatVersionDate(custom)
+                        result.vDate = ReformatVersionDate(dbRdr("versionDate").ToString)
                         result.vTitle = dbRdr("versionTitle").ToString
                         result.vDescription = dbRdr("versionDescription").ToString
                         result.vStable = CBool(dbRdr("versionStable"))
@@ -3154,8 +3144,7 @@ cancel:
                     While dbRdr.Read
                         Dim nVd As New VersionDetails
                         nVd.vId = dbRdr("versionID").ToString
-                        Dim custom As String = dbRdr("versionDate").ToString
-                        nVd.vDate = ReformatVersionDate(custom)
+                        nVd.vDate = ReformatVersionDate(dbRdr("versionDate").ToString)
                         nVd.vTitle = dbRdr("versionTitle").ToString
                         nVd.vDescription = dbRdr("versionDescription").ToString
                         nVd.vStable = CBool(dbRdr("versionStable"))
@@ -3228,8 +3217,7 @@ cancel:
                 Using dbReader As SQLiteDataReader = dbCmd.ExecuteReader
                     If dbReader.Read Then
                         result.vId = dbReader("versionID").ToString
-                        Dim custom As String = dbReader("versionDate").ToString
-                        result.vDate = ReformatVersionDate(custom)
+                        result.vDate = ReformatVersionDate(dbReader("versionDate").ToString)
                         result.vTitle = dbReader("versionTitle").ToString
                         result.vDescription = dbReader("versionDescription").ToString
                         result.vStable = CBool(dbReader("versionStable"))
