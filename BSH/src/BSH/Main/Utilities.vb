@@ -31,8 +31,6 @@ Public Class myRenderer
         If Not (e.Item.Selected And e.Item.Enabled) Then Exit Sub
 
         Dim bounds As New Rectangle(Point.Empty, e.Item.Size)
-        Dim fill As New Rectangle(bounds.X, bounds.Y, _
-        bounds.Width, bounds.Height)
 
         Dim c As Color = Color.FromArgb(168, 216, 235)
         ' Both stops use the same blue at different alpha: 25/255 (about 10%) at the top and
@@ -41,7 +39,7 @@ Public Class myRenderer
         Dim bot As Color = Color.FromArgb(102, c)
 
         Using b As Brush = New Drawing2D.LinearGradientBrush(New Point(0, 1), New Point(0, bounds.Height), top, bot)
-            e.Graphics.FillRectangle(b, fill)
+            e.Graphics.FillRectangle(b, bounds)
         End Using
 
     End Sub
