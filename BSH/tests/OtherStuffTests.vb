@@ -42,6 +42,7 @@ Public Class OtherStuffTests
 
     <Fact>
     Public Sub VistaEffectsLeaveFormAndButtonAloneOffWindows()
+        Application.DoEvents() ' opens the X display first, see RendererTests
         Using form As New Form, button As New Button
             form.Controls.Add(button)
             modOtherStuff.VistaEffects.MakeWindowGlass(form, New modOtherStuff.VistaEffects.MARGINS With {.Top = 10})

@@ -4,6 +4,9 @@
 Public Class RendererTests
     <Fact>
     Public Sub DrawsBorderHighlightAndSeparator()
+        ' Mono's WinForms opens its X display here, before System.Drawing opens and closes one of its
+        ' own: a Form made first would open it just after that close, which now and then fails under Xvfb.
+        Application.DoEvents()
         Using form As New Form, strip As New MenuStrip
             Dim fileItem As New ToolStripMenuItem("Datei")
             Dim separator As New ToolStripSeparator
