@@ -9,6 +9,14 @@ Imports System.Windows.Forms
 ''' </summary>
 Module TestHelpers
     ''' <summary>
+    ''' Opens Mono's X display before the engine's first Form does: a Form made first opens it just
+    ''' after System.Drawing closed one of its own, which now and then fails under Xvfb.
+    ''' </summary>
+    Sub New()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
     ''' A new empty folder below the temp folder, in the engine's "\" form (MONO_IOMAP=all).
     ''' </summary>
     Function NewFolder() As String
